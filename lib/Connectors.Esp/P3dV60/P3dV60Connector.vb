@@ -1,0 +1,21 @@
+Namespace P3dV60
+
+    ' Prepar3D v6.0 through its SimConnect 6.0.
+    Public Class P3dV60Connector
+        Inherits EspConnector
+
+        Public Const VersionName As String = "P3dV60"
+
+        Public Sub New(traceEnabled As Boolean, traceFolder As String, traceFile As String, owner As Object, timeout As Integer)
+            MyBase.New(traceEnabled, traceFolder, traceFile, owner, timeout)
+        End Sub
+
+        Protected Overrides ReadOnly Property SimConnectVersion As Version
+            Get
+                Return New Version(6, 0)
+            End Get
+        End Property
+
+    End Class
+
+End Namespace
