@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports CalviTor.RealWeather.NetworkBridge.WindowsUi
+Imports Simulator
 Imports Xunit
 
 ' The bridge and the simulator stand-in are process-wide: the tests that use them share one bridge.
@@ -50,6 +51,13 @@ Public Class Channel
     Private ReadOnly _writer As StreamWriter
     Private _ended As Boolean
     Public ReadOnly Property DataPort As Integer
+
+    ' A channel to a simulator started afresh, after a first command that answers the acknowledge.
+    Public Shared Function Opened(simulator As FlightSimulator, command As String) As Channel
+        FlightSimulator.Current = simulator
+        Opened = New Channel(NetworkBridgeServer.Port)
+        Assert.Equal("ack", Opened.Send(command))
+    End Function
 
     Public Sub New(port As Integer)
         _control = BridgeFixture.Connect(port)

@@ -7,10 +7,7 @@ Imports Xunit
 Public Class EspTests
 
     Private Shared Function ConnectedChannel(simulator As FlightSimulator) As Channel
-        FlightSimulator.Current = simulator
-        Dim channel As New Channel(NetworkBridgeServer.Port)
-        Assert.Equal("ack", channel.Send("espconnect§P3dV61$1"))
-        Return channel
+        Return Channel.Opened(simulator, "espconnect§P3dV61$1")
     End Function
 
     <Fact>
@@ -52,7 +49,7 @@ Public Class EspTests
             Assert.Equal("menuclicked:weather§menuclicked:refresh", channel.Send("espgetlateraxmessages"))
             Assert.Equal("", channel.Send("espgetlateraxmessages"))
             Assert.Equal("ack", channel.Send("espdeletesubmenuitem§weather$refresh"))
-            Assert.Throws(Of ArgumentException)(Sub() simulator.SelectMenuItem("Refresh now"))
+            Assert.DoesNotContain("Refresh now", simulator.MenuItems.Values)
             Assert.Equal("ack", channel.Send("espdeletemenuitem§weather"))
             Assert.Empty(simulator.MenuItems)
             simulator.Quit()

@@ -6,10 +6,7 @@ Imports Xunit
 Public Class FsuipcTests
 
     Private Shared Function OpenChannel() As Channel
-        FlightSimulator.Current = New FlightSimulator
-        Dim channel As New Channel(NetworkBridgeServer.Port)
-        Assert.Equal("ack", channel.Send("fsuipcopen§P3D$1"))
-        Return channel
+        Return Channel.Opened(New FlightSimulator, "fsuipcopen§P3D$1")
     End Function
 
     <Fact>

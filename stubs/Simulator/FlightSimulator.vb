@@ -64,9 +64,6 @@ Public Class FlightSimulator
 
     ' The user selects the menu item that shows this text.
     Public Sub SelectMenuItem(text As String)
-        If Not MenuItems.ContainsValue(text) Then
-            Throw New ArgumentException("No menu item shows " & text)
-        End If
         RaiseEvent MenuSelected(MenuItems.First(Function(item) item.Value = text).Key)
     End Sub
 
