@@ -26,12 +26,12 @@ Public Class BridgeFixture
         listener.Stop()
     End Function
 
-    ' Connects, retrying while the port does not take connections yet.
+    ' Connects, retrying while the port does not take connections yet; a read waits 10 s at most.
     Public Shared Function Connect(port As Integer) As TcpClient
         Dim deadline As Date = Date.Now.AddSeconds(60)
         While True
             Try
-                Return New TcpClient("127.0.0.1", port)
+                Return New TcpClient("127.0.0.1", port) With {.ReceiveTimeout = 10000}
             Catch ex As SocketException When Date.Now < deadline
                 Threading.Thread.Sleep(100)
             End Try
@@ -66,7 +66,6 @@ Public Class Channel
         controlWriter.WriteLine("begineventwriter")
         DataPort = CInt(New StreamReader(stream).ReadLine())
         _data = BridgeFixture.Connect(DataPort)
-        _data.ReceiveTimeout = 10000
         _reader = New StreamReader(_data.GetStream())
         _writer = New StreamWriter(_data.GetStream()) With {.AutoFlush = True}
     End Sub
