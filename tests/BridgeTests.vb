@@ -34,9 +34,7 @@ Public Class BridgeTests
 
     <Fact>
     Public Sub EndEventWriterEndsTheChannelAndBeginEventWriterOpensANewOne()
-        FlightSimulator.Current = New FlightSimulator
-        Using first As New Channel(NetworkBridgeServer.Port)
-            Assert.Equal("ack", first.Send("fsuipcopen§P3D$1"))
+        Using first As Channel = Channel.Opened(New FlightSimulator, "fsuipcopen§P3D$1")
             Assert.Null(first.Send("endeventwriter"))
         End Using
         Using second As New Channel(NetworkBridgeServer.Port)

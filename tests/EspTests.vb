@@ -12,9 +12,7 @@ Public Class EspTests
 
     <Fact>
     Public Sub ConnectTakesEitherSimulatorAndAnUnknownOneAnswersTheException()
-        FlightSimulator.Current = New FlightSimulator
-        Using channel As New Channel(NetworkBridgeServer.Port)
-            Assert.Equal("ack", channel.Send("espconnect§P3dV60$1"))
+        Using channel As Channel = Channel.Opened(New FlightSimulator, "espconnect§P3dV60$1")
             Assert.Equal(New Version(6, 0), FlightSimulator.Current.ClientVersion)
             Assert.Equal("ack", channel.Send("espdisconnect"))
             Assert.Null(FlightSimulator.Current.ClientVersion)
