@@ -133,11 +133,11 @@ Public Class NetworkBridgeServer
         Try
 
             IsClosing = True
-            ClientConnection.Close()
+            ClientConnection?.Close()
             ListenerServer.Stop()
             EventStreamDisconnected = True
-            EventServerConnection.Close()
-            EventServerListener.Stop()
+            EventServerConnection?.Close()
+            EventServerListener?.Stop()
 
         Catch ex As Exception
 
@@ -176,6 +176,7 @@ Public Class NetworkBridgeServer
 
                     ' Get a connection upon the connection of a client
                     ' This operation is blocking - no more code is executed until the client connects 
+                    ClientConnection?.Close()
                     ClientConnection = ListenerServer.AcceptTcpClient()
                     ClientConnection.ReceiveTimeout = 2000
                     clientStream = ClientConnection.GetStream()
@@ -191,7 +192,7 @@ Public Class NetworkBridgeServer
                     End Try
 
                     ' Resolve what to do with the data that was sent
-                    Select Case commandData.ToLower
+                    Select Case commandData?.ToLower
 
                         Case StringLiterals.NetworkBridgeServerBeginEventWriter
                             If eventThread IsNot Nothing Then
@@ -293,12 +294,15 @@ Public Class NetworkBridgeServer
 
                             If CommandHandlers.ContainsKey(command.ToLower) = False Then
                                 CommonConfiguration.LogWarning("DoEventListen -> Undefined<" & command.ToLower, Nothing, ApplicationPrefix.NetworkBridgeServerEventThread)
+                            Else
+                                CommandHandlers(command.ToLower).Invoke(commandArray)
                             End If
-
-                            CommandHandlers(command.ToLower).Invoke(commandArray)
 
                     End Select
 
+                Else
+                    CloseEventStream()
+                    Exit While
                 End If
 
             End While
@@ -324,7 +328,7 @@ Public Class NetworkBridgeServer
     Private Shared Sub CloseEventStream()
 
         EventStreamDisconnected = True
-        EventServerConnection.Close()
+        EventServerConnection?.Close()
         EventServerListener.Stop()
 
     End Sub
@@ -1106,6 +1110,11 @@ Public Class NetworkBridgeServer
             simulator = args(0)
             maxClients = Convert.ToByte(args(1))
 
+            If Esp IsNot Nothing Then
+                RemoveHandler Esp.SimulatorClosed, AddressOf OnSimulatorClosed
+                RemoveHandler Esp.MenuItemClicked, AddressOf OnMenuItemClicked
+                Esp.Disconnect()
+            End If
             Select Case simulator
                 Case P3dV60Connector.VersionName
                     Esp = New P3dV60Connector(False, "", "", Nothing, 20)
@@ -1148,7 +1157,7 @@ Public Class NetworkBridgeServer
             WriteSocket()
 
         Catch ex As Exception
-            Return
+            LogErrorAndWrite(ex, System.Reflection.MethodBase.GetCurrentMethod.Name)
         End Try
 
     End Sub

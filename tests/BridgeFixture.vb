@@ -59,15 +59,19 @@ Public Class Channel
         Assert.Equal("ack", Opened.Send(command))
     End Function
 
-    Public Sub New(port As Integer)
+    ' Without connectData it asks for the data port only, as a client that goes no further.
+    Public Sub New(port As Integer, Optional connectData As Boolean = True)
         _control = BridgeFixture.Connect(port)
         Dim stream As NetworkStream = _control.GetStream()
         Dim controlWriter As New StreamWriter(stream) With {.AutoFlush = True}
         controlWriter.WriteLine("begineventwriter")
         DataPort = CInt(New StreamReader(stream).ReadLine())
-        _data = BridgeFixture.Connect(DataPort)
-        _reader = New StreamReader(_data.GetStream())
-        _writer = New StreamWriter(_data.GetStream()) With {.AutoFlush = True}
+        _ended = Not connectData
+        If connectData Then
+            _data = BridgeFixture.Connect(DataPort)
+            _reader = New StreamReader(_data.GetStream())
+            _writer = New StreamWriter(_data.GetStream()) With {.AutoFlush = True}
+        End If
     End Sub
 
     ' Answers the bridge's line, or Nothing once it has closed the channel.
@@ -77,11 +81,17 @@ Public Class Channel
         Return _reader.ReadLine()
     End Function
 
+    ' Closes both connections as a client that goes away without endeventwriter.
+    Public Sub Drop()
+        _ended = True
+        Dispose()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _ended Then
             Send("endeventwriter")
         End If
-        _data.Close()
+        _data?.Close()
         _control.Close()
     End Sub
 

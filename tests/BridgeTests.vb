@@ -22,14 +22,45 @@ Public Class BridgeTests
             .WorkingDirectory = Path.GetTempPath(), .UseShellExecute = False}
         Using program As Process = Process.Start(startInfo)
             Try
-                Using channel As New Channel(port)
-                    Assert.Equal(dataPort, channel.DataPort)
+                ' A first begineventwriter whose data port listens (a second later) unconnected is replaced by the next.
+                Using unanswered As New Channel(port, False)
+                    Threading.Thread.Sleep(1000)
+                    Using channel As New Channel(port)
+                        Assert.Equal(dataPort, channel.DataPort)
+                    End Using
                 End Using
+            Finally
+                program.Kill()
+            End Try
+        End Using
+        ' A config.pref that holds no port shows the start-up error box, not a crash.
+        IO.File.WriteAllText(Path.Combine(folder, "config.pref"), "port")
+        Using program As Process = Process.Start(startInfo)
+            Try
+                Assert.False(program.WaitForExit(5000))
             Finally
                 program.Kill()
                 Directory.Delete(folder, True)
             End Try
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownCommandKeepsTheChannelAndADroppedClientClosesIt()
+        Dim channel As Channel = Channel.Opened(New FlightSimulator, "fsuipcopen§P3D$1")
+        Assert.Equal("ack", channel.Send("nosuchcommand" & vbLf & "fsuipcclose"))
+        channel.Drop()
+        Dim deadline As Date = Date.Now.AddSeconds(10)
+        While True
+            Try
+                Dim client As New Net.Sockets.TcpClient("127.0.0.1", channel.DataPort)
+                client.Close()
+                Assert.True(Date.Now < deadline, "the data port still listens")
+                Threading.Thread.Sleep(100)
+            Catch ex As Net.Sockets.SocketException
+                Exit While
+            End Try
+        End While
     End Sub
 
     <Fact>

@@ -46,6 +46,7 @@ Public Class MainForm
             End
         End If
 
+        Try
         If My.Application.CommandLineArgs.Count > 0 Then
             'Socket port address has been defined as launch argument
             NetworkBridgeServer.Port = CInt(My.Application.CommandLineArgs(0))
@@ -69,9 +70,6 @@ Public Class MainForm
             End If
         End If
 
-        ' Parsing above runs outside this Try, so this message box does not report a bad settings
-        ' file.
-        Try
             NetworkBridgeServer.StartBridge()
 
         Catch ex As Exception
