@@ -49,7 +49,7 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property FirstBitmap() As System.Drawing.Bitmap
+        Friend ReadOnly Property MainIcon() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("main-icon.png", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -59,7 +59,7 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property SecondBitmap() As System.Drawing.Bitmap
+        Friend ReadOnly Property MenuBurgerIcon() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("menu-burger-icon.png", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)

@@ -79,7 +79,7 @@ Partial Class MainForm
         '
         'LogoBox
         '
-        Me.LogoBox.Image = Global.CalviTor.RealWeather.NetworkBridge.WindowsUi.My.Resources.Resources.SecondBitmap
+        Me.LogoBox.Image = Global.CalviTor.RealWeather.NetworkBridge.WindowsUi.My.Resources.Resources.MenuBurgerIcon
         Me.LogoBox.Location = New System.Drawing.Point(12, 12)
         Me.LogoBox.Name = "PictureBoxStatus"
         Me.LogoBox.Size = New System.Drawing.Size(32, 32)

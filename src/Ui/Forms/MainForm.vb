@@ -28,7 +28,7 @@ Public Class MainForm
         Text = "[RealWeather] Network Bridge (" & productVersion & ")"
 
         StatusLabel.Text = "Starting Bridge..."
-        LogoBox.Image = My.Resources.SecondBitmap
+        LogoBox.Image = My.Resources.MenuBurgerIcon
         CursorInProcess()
         ' DoEvents before and after the sleep lets the label and image repaint while the UI thread
         ' is blocked.
@@ -85,7 +85,7 @@ Public Class MainForm
         ServerActive = True
 
         StatusLabel.Text = "The Bridge is currently opened on port " & NetworkBridgeServer.Port.ToString & ". The application will close when the socket server is closed."
-        LogoBox.Image = My.Resources.FirstBitmap
+        LogoBox.Image = My.Resources.MainIcon
         Application.DoEvents()
         Threading.Thread.Sleep(2000)
 
