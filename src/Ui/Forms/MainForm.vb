@@ -90,35 +90,35 @@ Public Class MainForm
         Threading.Thread.Sleep(2000)
 
         ' The event args are Nothing here; the handler does not read them.
-        lblHide_LinkClicked(Me, Nothing)
+        HideLink_LinkClicked(Me, Nothing)
         CursorStandBy()
     End Sub
 
-    Private Sub lblClose_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles ExitLink.LinkClicked
+    Private Sub ExitLink_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles ExitLink.LinkClicked
         If ServerActive Then
             NetworkBridgeServer.StopBridge()
             ServerActive = False
         End If
-        RealWeather.Library.Common.Environment.CommonConfiguration.LogInformation("Application closed", "lblClose_LinkClicked")
+        RealWeather.Library.Common.Environment.CommonConfiguration.LogInformation("Application closed", "ExitLink_LinkClicked")
         End
 
     End Sub
 
-    Private Sub lblHide_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles HideLink.LinkClicked
+    Private Sub HideLink_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles HideLink.LinkClicked
         ' The tray icon and the window are toggled together so exactly one of them is visible.
         TrayIcon.Visible = True
         Visible = False
     End Sub
 
-    Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles TrayIcon.MouseDoubleClick
+    Private Sub TrayIcon_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles TrayIcon.MouseDoubleClick
         TrayIcon.Visible = False
         Visible = True
     End Sub
 
-    Private Sub ShowToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExitMenuItem.Click
+    Private Sub ExitMenuItem_Click(sender As Object, e As EventArgs) Handles ExitMenuItem.Click
         ' The tray menu reuses the close-link path so the bridge is stopped before the process
         ' ends.
-        lblClose_LinkClicked(Me, Nothing)
+        ExitLink_LinkClicked(Me, Nothing)
     End Sub
 End Class
 End Namespace
