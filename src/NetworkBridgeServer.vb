@@ -813,7 +813,6 @@ Public Class NetworkBridgeServer
     Private Shared Sub FsuipcGetString(args() As String)
 
         Dim id As Guid = Guid.Empty
-        Dim output As String = ""
 
         Try
 
@@ -1202,7 +1201,7 @@ Public Class NetworkBridgeServer
 
             value = Esp.GetAircraftPosition
 
-            WriteSocket((Convert.ToInt64(value.X * 1000000)).ToString & StringLiterals.NetworkBridgeServerSeparator & Convert.ToInt64(value.Y * 1000000).ToString)
+            WriteSocket(Convert.ToInt64(value.X * 1000000).ToString & StringLiterals.NetworkBridgeServerSeparator & Convert.ToInt64(value.Y * 1000000).ToString)
 
         Catch ex As Exception
             LogErrorAndWrite(ex, System.Reflection.MethodBase.GetCurrentMethod.Name)

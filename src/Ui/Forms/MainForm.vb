@@ -14,9 +14,9 @@ Public Class MainForm
 
     Private Sub MainForm_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Dim content As String = ""
-        Dim Version As Version = My.Application.Info.Version
+        Dim version As Version = My.Application.Info.Version
         ' Build is padded to four digits, e.g. version 1.2.34 shows as "1.2.0034".
-        Dim productVersion As String = Version.Major & "." & Version.Minor & "." & Version.Build.ToString("0000")
+        Dim productVersion As String = version.Major & "." & version.Minor & "." & version.Build.ToString("0000")
         RealWeather.Library.Common.Environment.CommonConfiguration.RegisterThread("Forms - MainForm")
         ' CodeBase is a file URI, so GetDirectoryName yields a path starting with "file:\", and
         ' that prefix is stripped here.
@@ -61,8 +61,8 @@ Public Class MainForm
             ' The expected content is "port;dataport", e.g. "5000;5001"; any fields after the
             ' second are ignored.
             If content.Contains(";") Then
-                NetworkBridgeServer.Port = CType(content.Split(CType(";", Char))(0), Integer)
-                NetworkBridgeServer.DataPort = CType(content.Split(CType(";", Char))(1), Integer)
+                NetworkBridgeServer.Port = CType(content.Split(";"c)(0), Integer)
+                NetworkBridgeServer.DataPort = CType(content.Split(";"c)(1), Integer)
             Else
                 ' With a single value the data port is the next one, e.g. "5000" gives 5001.
                 NetworkBridgeServer.Port = CInt(content)
